@@ -60,3 +60,38 @@ Friend Structure RID_DEVICE_INFO
     Public d4 As UInteger
     Public d5 As UInteger
 End Structure
+
+<Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential, CharSet:=Runtime.InteropServices.CharSet.Unicode)>
+Friend Structure DISPLAY_DEVICE
+    Public cb As Integer
+    <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=32)>
+    Public DeviceName As String
+    <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=128)>
+    Public DeviceString As String
+    Public StateFlags As Integer
+    <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=128)>
+    Public DeviceID As String
+    <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=128)>
+    Public DeviceKey As String
+End Structure
+
+Friend Structure BLENDFUNCTION
+    Public BlendOp As Byte
+    Public BlendFlags As Byte
+    Public SourceConstantAlpha As Byte
+    Public AlphaFormat As Byte
+End Structure
+
+Friend Structure BITMAPINFOHEADER
+    Public biSize As UInteger
+    Public biWidth As Integer
+    Public biHeight As Integer
+    Public biPlanes As UShort
+    Public biBitCount As UShort
+    Public biCompression As UInteger
+    Public biSizeImage As UInteger
+    Public biXPelsPerMeter As Integer
+    Public biYPelsPerMeter As Integer
+    Public biClrUsed As UInteger
+    Public biClrImportant As UInteger
+End Structure

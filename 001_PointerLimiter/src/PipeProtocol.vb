@@ -23,6 +23,9 @@ Public NotInheritable Class PipeProtocol
     Public Const KeyPower As String = "power"
     Public Const KeySource As String = "source"
     Public Const KeyDevice As String = "device"
+    Public Const KeyProcessId As String = "pid"
+    Public Const KeyApp As String = "app"
+    Public Const KeyWindow As String = "hwnd"
 
     '' No frame from the app for this long means it is gone.
     Public Const ClientTimeoutMs As Integer = 15000

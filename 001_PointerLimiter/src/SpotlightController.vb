@@ -450,7 +450,7 @@ Public NotInheritable Class SpotlightController
             If Math.Abs(dy) < Deadband Then dy = 0
         End If
 
-        If TiltCorrection <> TiltMode.Disabled Then
+        If TiltCorrection <> TiltMode.Off Then
             ' #91 adapt the tilt angle only on net deltas (after drift
             ' compensation).
             If TiltCorrection = TiltMode.Auto OrElse _tiltCalibrating Then

@@ -766,7 +766,7 @@ Public NotInheritable Class SpotlightHook
             ' The match is a case-insensitive substring match on the device path.
             Dim upper = If(name, String.Empty).ToUpperInvariant()
             result = False
-            For Each filter In Me.DeviceFilters
+            For Each filter As String In Me.DeviceFilters
                 If Not String.IsNullOrEmpty(filter) AndAlso
                    upper.Contains(filter.ToUpperInvariant()) Then
                     result = True

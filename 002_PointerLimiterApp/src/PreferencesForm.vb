@@ -38,8 +38,8 @@ Partial Friend NotInheritable Class PreferencesForm
         LoadValues()
         SyncStyleGroups()
 
-        DarkTheme.Apply(Me, 0.96, _circleFill, _circleOutline, _highlightColor,
-                        _magnifyOutline)
+        DarkTheme.Apply(Me, 0.96, {_circleFill, _circleOutline, _highlightColor,
+                        _magnifyOutline})
         ' Set after DarkTheme.Apply, so this is the last colour assigned to the hint.
         _clickHint.ForeColor = DarkTheme.CaptionCol
     End Sub
