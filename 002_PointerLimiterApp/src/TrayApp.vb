@@ -135,6 +135,12 @@ Friend NotInheritable Class TrayApp
         Dim prefsItem As New ToolStripMenuItem(Loc.T("Menu_Preferences"))
         AddHandler prefsItem.Click, Sub() ShowPreferences()
         _menu.Items.Add(prefsItem)
+        Dim logItem As New ToolStripMenuItem(Loc.T("Menu_Log"))
+        AddHandler logItem.Click, Sub() ShowLog()
+        _menu.Items.Add(logItem)
+        Dim demoItem As New ToolStripMenuItem(Loc.T("Menu_Demo")) With {.Checked = _demo.Enabled}
+        AddHandler demoItem.Click, Sub() ToggleDemo()
+        _menu.Items.Add(demoItem)
         _menu.Items.Add(BuildLanguageMenu())
         _menu.Items.Add(New ToolStripSeparator())
 
