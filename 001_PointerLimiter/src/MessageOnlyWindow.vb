@@ -59,6 +59,9 @@ Friend NotInheritable Class MessageOnlyWindow
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Handle <> IntPtr.Zero Then DestroyHandle()
+        If Handle = IntPtr.Zero Then Return
+        ' Mono's DestroyHandle throws for a window that belongs to no control; there the hidden
+        ' window is only let go.
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then DestroyHandle() Else ReleaseHandle()
     End Sub
 End Class
