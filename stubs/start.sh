@@ -4,7 +4,7 @@
 # key, starts Xvfb with two screens and a tray where no DISPLAY is set, then runs the program under Mono.
 set -e
 . "$(dirname "$0")/env.sh"
-"$top/stubs/build.sh" > /dev/null
+"$top/stubs/build.sh"
 start_license_server
 
 # Every Windows has this key; AutoStart does not create it.

@@ -3,7 +3,7 @@
 # fresh Xvfb with the stand-ins in place. Ends with the line "N passed, N failed".
 set -e
 . "$(dirname "$0")/../stubs/env.sh"
-"$top/stubs/build.sh" tests/PointerLimiter.Tests/PointerLimiter.Tests.vbproj > /dev/null
+"$top/stubs/build.sh" tests/PointerLimiter.Tests/PointerLimiter.Tests.vbproj
 export XDG_CONFIG_HOME="$work/config" POINTERLIMITER_SPOTLIGHT="$work/spotlight" POINTERLIMITER_STUB_LOG="$work/stub.log"
 start_license_server
 start_display

@@ -531,7 +531,7 @@ int EnumDisplayDevicesW(const WCHAR *device, uint32_t index, uint8_t *info, uint
         memset(info + 4, 0, 836);
         snprintf(text, sizeof text, "%s\\Monitor0", name);
         widen((WCHAR *)(info + 4), text, 32);
-        snprintf(text, sizeof text, "X screen %d (%dx%d)", head, screens[head].width, screens[head].height);
+        snprintf(text, sizeof text, "X screen %d", head);
         widen((WCHAR *)(info + 68), text, 128);
         *(uint32_t *)(info + 324) = head == 0 ? 5 : 1;   /* attached, primary */
         snprintf(text, sizeof text, "MONITOR\\XSCREEN%d\\0000", head);
