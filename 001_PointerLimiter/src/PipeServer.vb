@@ -121,16 +121,14 @@ Public NotInheritable Class PipeServer
     End Sub
 
     Private Sub DropSilentClients(state As Object)
-        Dim silent As New List(Of NamedPipeServerStream)()
+        Dim silent As List(Of KeyValuePair(Of NamedPipeServerStream, PipeClientInfo))
         SyncLock _connections
-            For Each pair In _connections
-                If pair.Value IsNot Nothing AndAlso
-                   (Date.UtcNow - pair.Value.LastSeen).TotalMilliseconds > PipeProtocol.ClientTimeoutMs Then silent.Add(pair.Key)
-            Next
+            silent = _connections.Where(Function(pair) pair.Value IsNot Nothing AndAlso
+                (Date.UtcNow - pair.Value.LastSeen).TotalMilliseconds > PipeProtocol.ClientTimeoutMs).ToList()
         End SyncLock
-        For Each server In silent
-            RaiseEvent Diagnostic("Pipe: a client was silent for " & (PipeProtocol.ClientTimeoutMs \ 1000) & " s - dropped.")
-            Drop(server)
+        For Each pair In silent
+            RaiseEvent Diagnostic("Pipe: " & pair.Value.AppName & " (pid " & pair.Value.ProcessId & ") was silent too long - dropped.")
+            Drop(pair.Key)
         Next
     End Sub
 

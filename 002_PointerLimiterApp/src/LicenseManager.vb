@@ -74,6 +74,11 @@ Friend Module LicenseManager
     ''' state. True when the program may start.</summary>
     Public Async Function StartupGateAsync() As Task(Of Boolean)
         _record = LoadRecord()
+        If _record Is Nothing Then
+            ' A missing or unreadable licence file counts as the first start.
+            _record = New LicenseRecord With {.FirstStartUtc = Date.UtcNow}
+            SaveRecord()
+        End If
         _unverified = False
         If Not String.IsNullOrEmpty(_record.Key) Then
             Dim reply = Await Task.Run(Function() AskServer(_record.Key))
@@ -175,11 +180,8 @@ Friend Module LicenseManager
                 End Using
             End If
         Catch
-            ' An unreadable file counts as a first start.
         End Try
-        _record = New LicenseRecord With {.FirstStartUtc = Date.UtcNow}
-        SaveRecord()
-        Return _record
+        Return Nothing
     End Function
 
     Private Sub SaveRecord()
