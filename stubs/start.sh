@@ -1,6 +1,6 @@
 #!/bin/sh
 # Starts PridaTor the way a user would, here: builds it and the Windows stand-in, starts the licence
-# server stand-in, puts the explorer.exe/xdg-open stand-ins first on PATH, creates the registry's Run
+# server stand-in, puts the explorer.exe stand-in first on PATH, creates the registry's Run
 # key, starts Xvfb with two screens and a tray where no DISPLAY is set, then runs the program under Mono.
 set -e
 . "$(dirname "$0")/env.sh"
