@@ -23,3 +23,8 @@ start_display() {
     export DISPLAY=":$n"
     while [ ! -e "/tmp/.X11-unix/X$n" ]; do sleep 0.1; done
 }
+
+# The registry's Run key in Mono's registry under $HOME: every Windows has it, AutoStart does not create it.
+create_run_key() {
+    csharp -e 'Microsoft.Win32.Registry.CurrentUser.CreateSubKey(@"Software\Microsoft\Windows\CurrentVersion\Run").Close();' > /dev/null
+}

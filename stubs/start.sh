@@ -7,8 +7,7 @@ set -e
 "$top/stubs/build.sh"
 start_license_server
 
-# Every Windows has this key; AutoStart does not create it.
-csharp -e 'Microsoft.Win32.Registry.CurrentUser.CreateSubKey(@"Software\Microsoft\Windows\CurrentVersion\Run").Close();' > /dev/null
+create_run_key
 
 if [ -z "$DISPLAY" ]; then
     start_display

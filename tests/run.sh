@@ -9,9 +9,14 @@ start_license_server
 start_display
 
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+# A registry of the run's own (Mono keeps it under $HOME) and the explorer.exe stand-in first on PATH.
+export HOME="$work/home" PATH="$top/stubs/bin:$PATH"
+mkdir -p "$HOME"
+create_run_key
 status=0
+# Without an app domain the runner is the entry assembly, whose path AutoStart writes to the Run key.
 mono "$runner" "$top/tests/PointerLimiter.Tests/bin/Debug/net48/PointerLimiter.Tests.dll" \
-    -parallel none -noshadow > "$work/out" 2> "$work/err" || status=$?
+    -parallel none -noshadow -appdomains denied > "$work/out" 2> "$work/err" || status=$?
 cat "$work/out"
 [ "$status" -eq 0 ] || cat "$work/err"
 set -- $(sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$work/out") 0 0 0 0

@@ -122,3 +122,180 @@ Public Class LicenseTests
         End Try
     End Function
 End Class
+
+''' <summary>
+''' The tray program's jobs through a TrayApp built as Program.Main builds it, once the licence gate
+''' has passed on a fresh trial; its menu is opened through the tray icon and clicked.
+''' </summary>
+Public Class TrayAppTests
+    Implements IDisposable
+
+    Private ReadOnly _settings As New AppSettings With {.Language = "en", .OscPort = FreeTcpPort(), .HttpEnabled = True, .HttpPort = FreeTcpPort()}
+    Private ReadOnly _mark As Long = StubLogLength()
+    Private ReadOnly _app As TrayApp
+    Private ReadOnly _menu As ContextMenuStrip
+    Private ReadOnly _controller As SpotlightController
+    Private _exited As Boolean
+
+    Public Sub New()
+        _settings.Save()
+        File.Delete(Path.Combine(AppSettings.FolderPath, "license.xml"))
+        Loc.Initialize(AppSettings.Load().Language)
+        Assert.True(Task.Run(Function() LicenseManager.StartupGateAsync()).GetAwaiter().GetResult())
+        _app = New TrayApp()
+        _menu = PrivateField(Of NotifyIcon)(_app, "_icon").ContextMenuStrip
+        _controller = PrivateField(Of SpotlightController)(_app, "_controller")
+        Assert.True(Pump(Function() _controller.CanVibrate))
+    End Sub
+
+    <Fact>
+    Public Sub Display_ListsEveryDisplay_TheChoiceIsSavedAndChecked()
+        Dim items = DisplayItems()
+        Assert.Equal(DisplayCatalog.GetDisplays().Select(Function(d) d.MenuText), items.Select(Function(i) i.Text))
+        Assert.Equal(DisplayCatalog.DefaultDisplay().DeviceName, items.Single(Function(i) i.Checked).Tag)
+
+        Dim other = items.First(Function(i) Not i.Checked)
+        other.PerformClick()
+        Assert.Equal(other.Tag, AppSettings.Load().DisplayDeviceName)
+        Assert.Equal(other.Tag, DisplayItems().Single(Function(i) i.Checked).Tag)
+    End Sub
+
+    <Fact>
+    Public Sub Language_RelabelsTheMenuAndIsSaved()
+        OpenMenu()
+        Item("Menu_Language").DropDownItems.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "Čeština").PerformClick()
+        Assert.Equal("cs", Loc.Language)
+        Assert.Contains(_menu.Items.OfType(Of ToolStripMenuItem)(), Function(i) i.Text = "Předvolby…")
+        Assert.Equal("cs", AppSettings.Load().Language)
+    End Sub
+
+    <Fact>
+    Public Sub StartWithWindows_WritesTheRunValue_ASecondClickRemovesIt()
+        OpenMenu()
+        Item("Menu_RunAtStartup").PerformClick()
+        Assert.Equal("""" & Reflection.Assembly.GetEntryAssembly().Location & """", RunValue())
+        OpenMenu()
+        Assert.True(Item("Menu_RunAtStartup").Checked)
+
+        Item("Menu_RunAtStartup").PerformClick()
+        Assert.Null(RunValue())
+        OpenMenu()
+        Assert.False(Item("Menu_RunAtStartup").Checked)
+    End Sub
+
+    <Fact>
+    Public Sub PointerDemo_MovesTheOverlay_APresenterPressStopsIt()
+        OpenMenu()
+        Item("Menu_Demo").PerformClick()
+        Assert.True(_controller.Overlay.Visible)
+        Dim start = PrivateField(Of Point)(_controller.Overlay, "_pos")
+        Assert.True(Pump(Function() PrivateField(Of Point)(_controller.Overlay, "_pos") <> start))
+
+        Spotlight("press")
+        Assert.True(Pump(Function() _controller.Hook.IsHolding))
+        Spotlight("release")
+        OpenMenu()
+        Assert.False(Item("Menu_Demo").Checked)
+    End Sub
+
+    <Fact>
+    Public Sub Vibration_OverHttpAndThePipe_ReachesThePresenter()
+        Using web As New Net.WebClient()
+            web.DownloadString("http://127.0.0.1:" & _settings.HttpPort & "/vibrate?length=3&power=200")
+        End Using
+        WaitForStub(_mark, "vibrate length=3 intensity=200")
+
+        Using client As New IO.Pipes.NamedPipeClientStream(".", PipeProtocol.PipeName, IO.Pipes.PipeDirection.InOut)
+            client.Connect(5000)
+            Call New StreamWriter(client) With {.AutoFlush = True}.WriteLine("VIBRATE length=2 power=100")
+            WaitForStub(_mark, "vibrate length=2 intensity=100")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Exit_ReleasesThePresenterAndSavesTheSettings()
+        File.Delete(AppSettings.FilePath)
+        ExitTray()
+        WaitForStub(_mark, "control 216 released")
+        Assert.Equal(_settings.HttpPort, AppSettings.Load().HttpPort)
+    End Sub
+
+    ''' <summary>Opens and closes the menu as the user does; it is rebuilt on opening.</summary>
+    Private Sub OpenMenu()
+        _menu.Show(Point.Empty)
+        _menu.Close()
+    End Sub
+
+    Private Function Item(key As String) As ToolStripMenuItem
+        Return _menu.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = Loc.T(key))
+    End Function
+
+    Private Function DisplayItems() As List(Of ToolStripMenuItem)
+        OpenMenu()
+        Return Item("Menu_Display").DropDownItems.OfType(Of ToolStripMenuItem)().ToList()
+    End Function
+
+    Private Shared Function RunValue() As Object
+        Return Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Run", "EA Pointer Limiter", Nothing)
+    End Function
+
+    Private Sub ExitTray()
+        If _exited Then Return
+        _exited = True
+        OpenMenu()
+        Item("Menu_Exit").PerformClick()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ExitTray()
+        ' What the end of the process does after Exit: the log file and the pipe are let go.
+        PrivateField(Of LogWindow)(_app, "_log").Dispose()
+        EndStaleAccept()
+        Loc.Initialize("en")
+    End Sub
+End Class
+
+Public Class FormTests
+
+    <Fact>
+    Public Sub Preferences_OkTakesTheChosenStyle_CancelLeavesIt()
+        Loc.Initialize("en")
+        Dim settings As New AppSettings()
+        Assert.Equal(DialogResult.Cancel, ChooseHighlight(settings, "Btn_Cancel"))
+        Assert.Equal(PointerStyle.Circle, settings.Style)
+        Assert.Equal(DialogResult.OK, ChooseHighlight(settings, "Btn_Ok"))
+        Assert.Equal(PointerStyle.Highlight, settings.Style)
+    End Sub
+
+    ''' <summary>Shows the dialog as TrayApp does, chooses Highlight and presses the button.</summary>
+    Private Shared Function ChooseHighlight(settings As AppSettings, buttonKey As String) As DialogResult
+        Using form As New PreferencesForm(settings)
+            AddHandler form.Shown, Sub()
+                                       form.Controls.OfType(Of ComboBox)().First().SelectedIndex = CInt(PointerStyle.Highlight)
+                                       FindButton(form, Loc.T(buttonKey)).PerformClick()
+                                   End Sub
+            Return form.ShowDialog()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub LogWindow_WritesTheLogFile_ItsFolderButtonOpensTheFolder()
+        Dim mark = StubLogLength()
+        Using log As New LogWindow()
+            log.Append("a line for the file")
+            Using reader As New StreamReader(New FileStream(Path.Combine(AppSettings.FolderPath, "EAPointerLimiter.log"),
+                                                            FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                Assert.Contains("a line for the file", reader.ReadToEnd())
+            End Using
+            log.Show()
+            FindButton(log, Loc.T("Btn_OpenFolder")).PerformClick()
+            WaitForStub(mark, "explorer.exe stand-in: asked to open """ & AppSettings.FolderPath & """")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Async Function UpdateCheck_Offline_SaysSoAndOffersNoUpdate() As Task
+        Assert.Equal(Loc.T("Upd_Offline"), Await UpdateManager.CheckNowAsync())
+        Assert.False(UpdateManager.UpdateAvailable)
+    End Function
+End Class

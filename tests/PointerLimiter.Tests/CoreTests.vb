@@ -207,5 +207,25 @@ Public Class PipeServerTests
             server.Inject(injected)
             Assert.Contains(received, Function(m) m("source") = "OSC")
         End Using
+        EndStaleAccept()
+    End Sub
+
+    <Fact>
+    Public Sub SilentClient_IsDroppedAfterTheTimeout()
+        Dim changes As Integer = 0
+        Using server As New PipeServer()
+            AddHandler server.ClientsChanged, Sub() Interlocked.Increment(changes)
+            server.Start()
+            Using client As New NamedPipeClientStream(".", PipeProtocol.PipeName, PipeDirection.InOut)
+                client.Connect(5000)
+                Call New StreamWriter(client) With {.AutoFlush = True}.WriteLine("HELLO pid=4243 app=Quiet")
+                Assert.True(Pump(Function() server.GetClients().Count = 1))
+                Dim clock = Stopwatch.StartNew()
+                Assert.True(Pump(Function() changes = 2, PipeProtocol.ClientTimeoutMs + PipeProtocol.PingIntervalMs + 2000))
+                Assert.InRange(clock.ElapsedMilliseconds, PipeProtocol.ClientTimeoutMs - 500, Long.MaxValue)
+                Assert.Empty(server.GetClients())
+            End Using
+        End Using
+        EndStaleAccept()
     End Sub
 End Class

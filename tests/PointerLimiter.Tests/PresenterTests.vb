@@ -115,6 +115,65 @@ Public Class PresenterTests
         Assert.Contains(_diagnostics, Function(m) m.StartsWith("Sensor drift measured") AndAlso m.EndsWith("X discarded, the presenter was moving"))
     End Sub
 
+    <Fact>
+    Public Sub TargetMode_WithoutABoundsProvider_GivesThatScreen()
+        StartAndWaitForHaptics()
+        _controller.BoundsProvider = Nothing
+        Dim primary = Screen.PrimaryScreen
+        Assert.Equal(primary.Bounds, HoldBounds(TargetScreenMode.Primary, Nothing))
+        Assert.Equal(Screen.AllScreens.First(Function(s) Not s.Primary).Bounds, HoldBounds(TargetScreenMode.FirstSecondary, Nothing))
+        Assert.Equal(primary.Bounds, HoldBounds(TargetScreenMode.SpecificDevice, primary.DeviceName))
+    End Sub
+
+    <Fact>
+    Public Sub CalibratedTilt_TurnsATiltedMoveOntoX()
+        StartAndWaitForHaptics()
+        _controller.CalibrateTilt()
+        Spotlight("press")
+        For i = 1 To 3
+            Spotlight("move 20 10")
+        Next
+        Spotlight("release")
+        Assert.True(Pump(Function() _diagnostics.Contains("Tilt measured: 26.6 deg")), String.Join(vbLf, _diagnostics))
+        Assert.Equal(TiltMode.Fixed, _controller.TiltCorrection)
+
+        Spotlight("press")
+        Assert.True(Pump(Function() _holds.Count = 3))
+        Dim start = _controller.PointerPosition
+        Spotlight("move 20 10")
+        Assert.True(Pump(Function() _controller.PointerPosition <> start))
+        Assert.Equal(New Point(start.X + 45, start.Y), _controller.PointerPosition)
+        Spotlight("release")
+    End Sub
+
+    <Fact>
+    Public Sub LogitechPresentationProcesses_NamesARunningVendorProcess()
+        Dim vendor = Path.Combine(Path.GetTempPath(), "LogiOptions")
+        File.Copy("/bin/sleep", vendor, True)
+        Try
+            Using running = Process.Start(vendor, "30")
+                Assert.True(Pump(Function() SpotlightController.LogitechPresentationProcesses() = "LogiOptions.exe"))
+                running.Kill()
+                running.WaitForExit()
+            End Using
+            Assert.Equal(String.Empty, SpotlightController.LogitechPresentationProcesses())
+        Finally
+            File.Delete(vendor)
+        End Try
+    End Sub
+
+    ''' <summary>The bounds that a press reports in the target mode; the hold is released again.</summary>
+    Private Function HoldBounds(mode As TargetScreenMode, device As String) As Rectangle
+        _controller.TargetMode = mode
+        _controller.TargetDeviceName = device
+        Spotlight("press")
+        Spotlight("release")
+        Assert.True(Pump(Function() _holds.Count = 2))
+        Dim bounds = _holds(0).Item2
+        _holds.Clear()
+        Return bounds
+    End Function
+
     ''' <summary>An armed hold with a report of dx every 100 ms for a second.</summary>
     Private Sub Hold(dx As Integer)
         _controller.ArmCalibration()
@@ -130,5 +189,61 @@ Public Class PresenterTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _controller.Dispose()
+    End Sub
+End Class
+
+''' <summary>Hold detection of a SpotlightHook on its own, without HID++ notifications.</summary>
+Public Class HookTests
+    Implements IDisposable
+
+    Private ReadOnly _hook As New SpotlightHook()
+    Private ReadOnly _holds As New List(Of Boolean)()
+    Private ReadOnly _mark As Long = StubLogLength()
+
+    Public Sub New()
+        AddHandler _hook.HoldStarted, Sub() _holds.Add(True)
+        AddHandler _hook.HoldEnded, Sub() _holds.Add(False)
+    End Sub
+
+    <Fact>
+    Public Sub MovementTimeout_AMoveStartsTheHold_SilenceEndsIt()
+        Dim moves As New List(Of Point)()
+        AddHandler _hook.Moved, Sub(s, e) moves.Add(New Point(e.DeltaX, e.DeltaY))
+        _hook.ReleaseDelayMs = 200
+        _hook.Start()
+        Dim clock = Stopwatch.StartNew()
+        Spotlight("move 5 -3")
+        Assert.True(Pump(Function() _holds.Count = 2))
+        Assert.InRange(clock.ElapsedMilliseconds, 200, 5000)
+        Assert.Equal({True, False}, _holds)
+        Assert.Equal({New Point(5, -3)}, moves)
+    End Sub
+
+    <Fact>
+    Public Sub HidPattern_PressAndReleaseReportsStartAndEndTheHold()
+        _hook.DetectionMode = HoldDetectionMode.HidPattern
+        _hook.HoldStartPattern = BytePattern.Parse("11 ?? 09 00 00 D8")
+        _hook.HoldEndPattern = BytePattern.Parse("11 ?? 09 00 00 00")
+        _hook.Start()
+        Using hidpp As New HidPlusPlus()
+            Assert.True(hidpp.Open(_hook.EnumerateCollections(True)))
+            ' 9 is the stand-in's index of the reprogrammable controls (0x1B04).
+            hidpp.DivertControl(9, _hook.PointerControlId, &H33)
+            Try
+                WaitForStub(_mark, "control 216 diverted")
+                Spotlight("press")
+                Assert.True(Pump(Function() _holds.Count = 1))
+                Spotlight("move 4 4")
+                Spotlight("release")
+                Assert.True(Pump(Function() _holds.Count = 2))
+                Assert.Equal({True, False}, _holds)
+            Finally
+                hidpp.DivertControl(9, _hook.PointerControlId, &H22)
+            End Try
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _hook.Dispose()
     End Sub
 End Class

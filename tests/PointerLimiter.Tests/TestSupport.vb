@@ -1,5 +1,7 @@
+Imports System.IO.Pipes
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Reflection
 
 ''' <summary>Helpers shared by the tests: message pumping, the simulated presenter and free ports.</summary>
 Friend Module TestSupport
@@ -50,9 +52,31 @@ Friend Module TestSupport
         Return port
     End Function
 
+    ''' <summary>Under Mono a disposed PipeServer's pending accept stays open and would take the
+    ''' next server's first client; one connection ends it.</summary>
+    Public Sub EndStaleAccept()
+        Using client As New NamedPipeClientStream(".", PipeProtocol.PipeName, PipeDirection.InOut)
+            client.Connect(5000)
+        End Using
+    End Sub
+
+    ''' <summary>A private field of the object: the parts that the program keeps to itself.</summary>
+    Public Function PrivateField(Of T)(owner As Object, name As String) As T
+        Return CType(owner.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(owner), T)
+    End Function
+
+    ''' <summary>The button with this text anywhere on the control.</summary>
+    Public Function FindButton(parent As Control, text As String) As Button
+        For Each child As Control In parent.Controls
+            Dim found = If(TypeOf child Is Button AndAlso child.Text = text, DirectCast(child, Button), FindButton(child, text))
+            If found IsNot Nothing Then Return found
+        Next
+        Return Nothing
+    End Function
+
     ''' <summary>The folder that holds both parts, found upwards from the test assembly.</summary>
     Public Function RepositoryRoot() As String
-        Dim dir = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Dim dir = New DirectoryInfo(Path.GetDirectoryName(GetType(TestSupport).Assembly.Location))
         While Not Directory.Exists(Path.Combine(dir.FullName, "002_PointerLimiterApp"))
             dir = dir.Parent
         End While
