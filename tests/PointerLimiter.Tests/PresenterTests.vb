@@ -150,16 +150,15 @@ Public Class PresenterTests
     Public Sub LogitechPresentationProcesses_NamesARunningVendorProcess()
         Dim vendor = Path.Combine(Path.GetTempPath(), "LogiOptions")
         File.Copy("/bin/sleep", vendor, True)
+        Dim running = Process.Start(vendor, "30")
         Try
-            Using running = Process.Start(vendor, "30")
-                Assert.True(Pump(Function() SpotlightController.LogitechPresentationProcesses() = "LogiOptions.exe"))
-                running.Kill()
-                running.WaitForExit()
-            End Using
-            Assert.Equal(String.Empty, SpotlightController.LogitechPresentationProcesses())
+            Assert.True(Pump(Function() SpotlightController.LogitechPresentationProcesses() = "LogiOptions.exe"))
         Finally
+            running.Kill()
+            running.WaitForExit()
             File.Delete(vendor)
         End Try
+        Assert.Equal(String.Empty, SpotlightController.LogitechPresentationProcesses())
     End Sub
 
     ''' <summary>The bounds that a press reports in the target mode; the hold is released again.</summary>
