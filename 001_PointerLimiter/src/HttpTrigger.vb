@@ -4,7 +4,7 @@ Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
 
-''' <summary>A small HTTP trigger on a TCP port (all interfaces), e.g. for a Stream Deck.
+''' <summary>A small HTTP trigger on a TCP port of this machine (loopback only), e.g. for a Stream Deck.
 ''' Minimal HTTP/1.1 over a TcpListener. Raises <see cref="Request"/> with the path and parsed query.
 ''' A request the consumer marks Handled yields 200; otherwise 404. HEAD yields 200, other methods 405.</summary>
 Public NotInheritable Class HttpTrigger
@@ -29,7 +29,7 @@ Public NotInheritable Class HttpTrigger
             RaiseEvent Diagnostic("HTTP: port " & port.ToString() & " is out of range, not listening.") : Return
         End If
         Try
-            _listener = New TcpListener(IPAddress.Any, port)
+            _listener = New TcpListener(IPAddress.Loopback, port)
             _listener.Start()
             _running = True
             _thread = New Thread(AddressOf AcceptLoop) With {.IsBackground = True, .Name = "PridaTorHttp"}
@@ -107,7 +107,7 @@ Public NotInheritable Class HttpTrigger
                     Catch
                     End Try
 
-                    If method = "HEAD" Then Respond(stream, 200, "OK") : Return
+                    If method = "HEAD" Then Respond(stream, 200, "OK", False) : Return
 
                     Dim req As New HttpTriggerRequest(Unescape(path), query, from)
                     RaiseEvent Request(req)
@@ -119,6 +119,7 @@ Public NotInheritable Class HttpTrigger
                 End Using
             End Using
         Catch ex As Exception
+            RaiseEvent Diagnostic("HTTP: request failed - " & ex.Message)
         End Try
     End Sub
 
@@ -153,17 +154,16 @@ Public NotInheritable Class HttpTrigger
         End Try
     End Function
 
-    Private Shared Sub Respond(stream As NetworkStream, code As Integer, text As String)
+    Private Shared Sub Respond(stream As NetworkStream, code As Integer, text As String, Optional withBody As Boolean = True)
         Dim body = Encoding.UTF8.GetBytes(text & Chr(10))
         Dim sb As New StringBuilder()
         sb.Append("HTTP/1.1 ").Append(code.ToString(CultureInfo.InvariantCulture)).Append(" ").Append(text).Append(Chr(13) & Chr(10))
         sb.Append("Content-Type: text/plain; charset=utf-8").Append(Chr(13) & Chr(10))
         sb.Append("Content-Length: ").Append(body.Length.ToString(CultureInfo.InvariantCulture)).Append(Chr(13) & Chr(10))
-        sb.Append("Access-Control-Allow-Origin: *").Append(Chr(13) & Chr(10))
         sb.Append("Connection: close").Append(Chr(13) & Chr(10)).Append(Chr(13) & Chr(10))
         Dim heading = Encoding.ASCII.GetBytes(sb.ToString())
         stream.Write(heading, 0, heading.Length)
-        stream.Write(body, 0, body.Length)
+        If withBody Then stream.Write(body, 0, body.Length)
         stream.Flush()
     End Sub
 

@@ -533,8 +533,9 @@ Public NotInheritable Class SpotlightController
 
     ''' <summary>
     ''' Determines the tilt angle from the covariance and accepts it.
-    ''' The angle of the major axis is normalized to ±90 deg and limited
-    ''' to ±TiltMaxDegrees. Returns False if there is too little data
+    ''' The angle of the major axis is normalized to ±90 deg, taken from the
+    ''' nearer screen axis (±45 deg) and limited to ±TiltMaxDegrees.
+    ''' Returns False if there is too little data
     ''' or the anisotropy is not clear enough - the old angle then remains.
     ''' </summary>
     Private Function UpdateTiltEstimate() As Boolean
@@ -552,6 +553,10 @@ Public NotInheritable Class SpotlightController
         Dim angle As Double = 0.5 * Math.Atan2(2.0 * _sxy, _sxx - _syy)
         If angle > Math.PI / 2.0 Then angle -= Math.PI
         If angle < -Math.PI / 2.0 Then angle += Math.PI
+        ' Motion mostly up and down has its major axis near ±90 deg; its tilt is the angle from
+        ' the vertical axis.
+        If angle > Math.PI / 4.0 Then angle -= Math.PI / 2.0
+        If angle < -Math.PI / 4.0 Then angle += Math.PI / 2.0
         Dim maxRad As Double = TiltMaxDegrees * Math.PI / 180.0
         ' Limited to plus or minus TiltMaxDegrees, 35 degrees by default.
         If angle > maxRad Then angle = maxRad
@@ -655,6 +660,11 @@ Public NotInheritable Class SpotlightController
 
     Private Sub TryEnableHidPlusPlus()
         Try
+            ' A Start after Stop, or a second Start, closes the device opened before.
+            If _hidpp IsNot Nothing Then
+                RemoveHandler _hidpp.Diagnostic, AddressOf OnHidppDiagnostic
+                _hidpp.Dispose()
+            End If
             _hidpp = New HidPlusPlus()
             AddHandler _hidpp.Diagnostic, AddressOf OnHidppDiagnostic
             If Not _hidpp.Open(_hook.EnumerateCollections(True)) Then

@@ -21,6 +21,8 @@ Public NotInheritable Class SpotlightHook
     Private ReadOnly _isTarget As New Dictionary(Of IntPtr, Boolean)
 
     Private _window As MessageOnlyWindow
+    ''' <summary>The vendor-page collections that RegisterDiscoveredVendorPages registered; Stop removes them.</summary>
+    Private _vendorPages As New List(Of RAWINPUTDEVICE)
     Private _running As Boolean
     Private _holding As Boolean
     Private _zeroReports As Integer
@@ -291,6 +293,12 @@ Public NotInheritable Class SpotlightHook
             devices(2) = devices(1)
             devices(2).usUsage = &H2
             NativeMethods.RegisterRawInputDevices(devices, 3, CUInt(Marshal.SizeOf(GetType(RAWINPUTDEVICE))))
+            For Each rid In _vendorPages
+                rid.dwFlags = &H1UI
+                rid.hwndTarget = IntPtr.Zero
+                NativeMethods.RegisterRawInputDevices({rid}, 1, CUInt(Marshal.SizeOf(GetType(RAWINPUTDEVICE))))
+            Next
+            _vendorPages.Clear()
         Catch
             ' Best effort — we are ending anyway
         End Try
@@ -713,6 +721,7 @@ Public NotInheritable Class SpotlightHook
             Next
             If registrations.Count > 0 Then
                 Dim ok = NativeMethods.RegisterRawInputDevices(registrations.ToArray(), CUInt(registrations.Count), CUInt(Marshal.SizeOf(GetType(RAWINPUTDEVICE))))
+                If ok Then _vendorPages = registrations
                 ' Results are reported through Failure even on success, because that event carries
                 ' operational messages too.
                 RaiseEvent Failure("device vendor collections: found " & registrations.Count &

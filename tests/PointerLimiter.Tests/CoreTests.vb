@@ -74,6 +74,12 @@ Public Class HttpTriggerTests
             Assert.Equal(404, Status(port, "GET", "/other"))
             Assert.Equal(200, Status(port, "HEAD", "/other"))
             Assert.Equal(405, Status(port, "POST", "/vibrate"))
+            ' Only this machine is answered, and no page of another origin may read the answer.
+            Assert.DoesNotContain("Access-Control-Allow-Origin", Answer("127.0.0.1", port, "GET", "/vibrate?length=3"))
+            Dim lan = Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces().
+                SelectMany(Function(n) n.GetIPProperties().UnicastAddresses).Select(Function(a) a.Address).
+                First(Function(a) a.AddressFamily = AddressFamily.InterNetwork AndAlso Not IPAddress.IsLoopback(a))
+            Assert.Throws(Of SocketException)(Function() Answer(lan.ToString(), port, "GET", "/vibrate?length=3"))
         End Using
     End Sub
 
@@ -89,12 +95,15 @@ Public Class HttpTriggerTests
     End Sub
 
     Private Shared Function Status(port As Integer, method As String, target As String) As Integer
-        Using client As New TcpClient("127.0.0.1", port)
+        Return Integer.Parse(Answer("127.0.0.1", port, method, target).Split(" "c)(1))
+    End Function
+
+    Private Shared Function Answer(host As String, port As Integer, method As String, target As String) As String
+        Using client As New TcpClient(host, port)
             Dim stream = client.GetStream()
             Dim request = Text.Encoding.ASCII.GetBytes(method & " " & target & " HTTP/1.1" & vbCrLf & "Host: x" & vbCrLf & vbCrLf)
             stream.Write(request, 0, request.Length)
-            Dim reader As New StreamReader(stream)
-            Return Integer.Parse(reader.ReadLine().Split(" "c)(1))
+            Return New StreamReader(stream).ReadToEnd()
         End Using
     End Function
 End Class

@@ -126,8 +126,20 @@ Public Class PresenterTests
     End Sub
 
     <Fact>
-    Public Sub CalibratedTilt_TurnsATiltedMoveOntoX()
+    Public Sub Tilt_AutoKeepsAnUpDownMove_CalibratedTurnsATiltedMoveOntoX()
         StartAndWaitForHaptics()
+        ' Auto, the default: a move straight down is not taken as a tilt.
+        Spotlight("press")
+        Assert.True(Pump(Function() _holds.Count = 1))
+        Dim top = _controller.PointerPosition
+        For i = 1 To 3
+            Spotlight("move 0 20")
+        Next
+        Assert.True(Pump(Function() _controller.PointerPosition = New Point(top.X, top.Y + 120)), _controller.PointerPosition.ToString())
+        Spotlight("release")
+        Assert.True(Pump(Function() _holds.Count = 2))
+        _holds.Clear()
+
         _controller.CalibrateTilt()
         Spotlight("press")
         For i = 1 To 3
