@@ -54,10 +54,14 @@ Partial Friend NotInheritable Class LogWindow
         Else
             AppendCore(line)
         End If
-        ' The file write happens on the calling thread and is not queued; write errors are
-        ' ignored.
+        ' The file write happens on the calling thread and is not queued, one thread at a time;
+        ' write errors are ignored.
         Try
-            If _file IsNot Nothing Then _file.WriteLine(line)
+            If _file IsNot Nothing Then
+                SyncLock _file
+                    _file.WriteLine(line)
+                End SyncLock
+            End If
         Catch
         End Try
     End Sub

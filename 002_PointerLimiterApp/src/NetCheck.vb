@@ -24,13 +24,13 @@ Module NetCheck
             wr.Method = "GET"
             wr.Timeout = timeoutMs
             wr.ReadWriteTimeout = timeoutMs
-            ' With redirects off, a 3xx answer is returned as-is and counts as online, being under
-            ' 400.
+            ' With redirects off, a 3xx answer is returned as-is. A captive portal answers so, and
+            ' it counts as offline: only a 2xx answer is under 300.
             wr.AllowAutoRedirect = False
             wr.UserAgent = "PridaTor"
 
             Using resp = CType(wr.GetResponse(), HttpWebResponse)
-                Return CInt(resp.StatusCode) < 400
+                Return CInt(resp.StatusCode) < 300
             End Using
         Catch
             Return False

@@ -14,6 +14,7 @@ Friend NotInheritable Class TrayApp
     Private _httpHooked As Boolean
     Private _httpPortInUse As Integer
     Private ReadOnly _invoker As New Control()
+    Private ReadOnly _uiThread As Threading.Thread = Threading.Thread.CurrentThread
     Private ReadOnly _icon As New NotifyIcon()
     Private ReadOnly _menu As New ContextMenuStrip()
     Private ReadOnly _watchdog As New System.Windows.Forms.Timer()
@@ -609,7 +610,9 @@ Friend NotInheritable Class TrayApp
             Catch
             End Try
         Next
-        ' Reconnect the device from the tray app.
+        ' Reconnect the device from the tray app. At launch StartController has not run yet and
+        ' opens the device itself.
+        If _controller.BoundsProvider Is Nothing Then Return
         Try
             ' Restarting the controller makes it reopen the device now that the vendor
             ' software is closed.
@@ -694,7 +697,9 @@ Friend NotInheritable Class TrayApp
     End Sub
 
     Private Sub Log(text As String)
-        If _invoker.InvokeRequired Then
+        ' Without the invoker's handle (after ExitApp) InvokeRequired is false, so the thread is
+        ' compared too.
+        If _invoker.InvokeRequired OrElse Threading.Thread.CurrentThread IsNot _uiThread Then
             Try
                 If _invoker.IsHandleCreated Then _invoker.BeginInvoke(New Action(Of String)(AddressOf Log), New Object() {text})
             Catch

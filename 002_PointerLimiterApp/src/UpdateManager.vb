@@ -60,7 +60,9 @@ Friend Module UpdateManager
             If Not String.IsNullOrEmpty(verStr) AndAlso Version.TryParse(verStr, ver) Then _latest = ver
             If Not String.IsNullOrEmpty(urlStr) Then _url = urlStr
             _notes = noteStr
-        Catch
+        Catch ex As Exception
+            ' Malformed or unexpected JSON fails the check, so it is not taken as a success.
+            Throw New InvalidDataException("The update manifest could not be read: " & ex.Message, ex)
         End Try
     End Sub
 
@@ -116,7 +118,9 @@ Friend Module UpdateManager
                 End Using
             End Using
         Catch ex As WebException When ex.Response IsNot Nothing
-            Return Nothing
+            ' An HTTP error status fails the check; the error response is released first.
+            ex.Response.Dispose()
+            Throw
         End Try
     End Function
 
