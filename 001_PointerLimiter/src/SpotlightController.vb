@@ -56,7 +56,7 @@ Public NotInheritable Class SpotlightController
     'and the window is discarded.
     Public Property CalibrationMaxSample As Double = 3.0
 
-    ' #91 Device tilt. The presenter is usually held tilted - its sensor
+    ' Device tilt. The presenter is usually held tilted - its sensor
     ' axes are then rotated against the screen, so a straight motion shows up
     ' as "forward plus sideways".
     '
@@ -89,11 +89,11 @@ Public NotInheritable Class SpotlightController
     'a tilt is accepted. Without a clear major axis the angle is undefined.
     Public Property TiltMinAnisotropy As Double = 0.35
 
-    ' #109 movement threshold: net deltas below this value are treated
+    ' Movement threshold: net deltas below this value are treated
     ' as sensor noise and set to zero. Value 0 = off.
     Public Property Deadband As Double = 0.0
 
-    ' #108 Show overlay. Off = only the pointer position is tracked,
+    ' Show overlay. Off = only the pointer position is tracked,
     ' no window is shown.
     Public Property ShowOverlay As Boolean = True
 
@@ -107,7 +107,7 @@ Public NotInheritable Class SpotlightController
         End Get
     End Property
 
-    ' #w31/#w40 How long after releasing the button the next hold continues at the last position.
+    ' How long after releasing the button the next hold continues at the last position.
     Public Property ResumeWindowMs As Integer = 1500
 
 #End Region
@@ -243,7 +243,7 @@ Public NotInheritable Class SpotlightController
         StopHighlight()
     End Sub
 
-    '#w5 hand the button back to the device. Otherwise the presenter
+    'Hand the button back to the device. Otherwise the presenter
     'button stays diverted after the app has stopped.
     Private Sub RestoreControl()
         ' An index of 0 means the diversion was never made, so there is nothing to release.
@@ -266,7 +266,7 @@ Public NotInheritable Class SpotlightController
         End If
     End Sub
 
-    ' #w41 The highlight only runs under HID++. Without the diversion the
+    ' The highlight only runs under HID++. Without the diversion the
     ' presenter's click would reach the running presentation.
     Private ReadOnly Property CanHighlight As Boolean
         Get
@@ -289,7 +289,7 @@ Public NotInheritable Class SpotlightController
             _bounds = bounds
         End If
 
-        ' #w29 always report "button pressed" – independent of
+        ' Always report "button pressed" – independent of
         ' whether the spotlight can be shown.
         RaiseEvent HoldChanged(True, bounds)
 
@@ -341,7 +341,7 @@ Public NotInheritable Class SpotlightController
     End Sub
 
     Private Sub OnHoldEnded(sender As Object, e As EventArgs)
-        ' #w29 report the release immediately, as soon as the button is released.
+        ' Report the release immediately, as soon as the button is released.
         RaiseEvent HoldChanged(False, _bounds)
         Try
             ' Set before StopHighlight; SetStartPosition uses it together with _lastRelease to
@@ -359,7 +359,7 @@ Public NotInheritable Class SpotlightController
     End Sub
 
     Private Sub ReportHoldStats()
-        ' #91 if a tilt calibration was running during the hold, finish it now -
+        ' If a tilt calibration was running during the hold, finish it now -
         ' ReportHoldStats is the common sink of every exit path.
         If _tiltCalibrating Then
             _tiltCalibrating = False
@@ -414,7 +414,7 @@ Public NotInheritable Class SpotlightController
         Dim dx As Double = e.DeltaX
         Dim dy As Double = e.DeltaY
 
-        ' #w17 count every delta during the hold (zeros included).
+        ' Count every delta during the hold (zeros included).
         _holdSamples += 1
         ' These are the raw deltas before drift, deadband and tilt, so the hold summary shows the
         ' uncompensated rate.
@@ -423,7 +423,7 @@ Public NotInheritable Class SpotlightController
 
         If DriftCompensation Then
             If _calibrating Then
-                '#45 sum the samples and the elapsed time - the drift rate
+                'Sum the samples and the elapsed time - the drift rate
                 '  comes from actual samples + elapsed time.
                 _calSumX += dx
                 _calSumY += dy
@@ -440,18 +440,18 @@ Public NotInheritable Class SpotlightController
                 ' The spotlight stays at its start position until calibration finishes.
                 Return
             End If
-            '#70 drift compensation: subtract the learned per-second drift rate of the
+            'Drift compensation: subtract the learned per-second drift rate of the
             '  sensor from each delta.
             dx -= _biasX * dt
             dy -= _biasY * dt
-            ' #109 smaller net deltas are considered sensor noise
+            ' Smaller net deltas are considered sensor noise
             '  and rounded to zero.
             If Math.Abs(dx) < Deadband Then dx = 0
             If Math.Abs(dy) < Deadband Then dy = 0
         End If
 
         If TiltCorrection <> TiltMode.Off Then
-            ' #91 adapt the tilt angle only on net deltas (after drift
+            ' Adapt the tilt angle only on net deltas (after drift
             ' compensation).
             If TiltCorrection = TiltMode.Auto OrElse _tiltCalibrating Then
                 ' Tilt sums are built from deltas after drift and deadband, so drift does not bias
@@ -583,7 +583,7 @@ Public NotInheritable Class SpotlightController
     End Sub
 
     ''' <summary>
-    ''' #70/#45 drift compensation: during the first CalibrationSeconds of a
+    ''' Drift compensation: during the first CalibrationSeconds of a
     ''' hold all delta samples are summed. The drift rate per second is the sum
     ''' divided by the elapsed time (not by a fixed number of samples, as
     ''' reports may be lost) and is subtracted from later deltas (see OnMoved).
@@ -612,8 +612,8 @@ Public NotInheritable Class SpotlightController
         _calArmed = False
         ' With no samples or no elapsed time, both biases keep their previous values.
         If _calSamples <= 0 OrElse _calTime <= 0.0001 Then Return
-        '#45 actual per-second rate from real samples + elapsed time.
-        ' #w44 judge per coordinate whether the calibration was clean: a rate
+        'Actual per-second rate from real samples + elapsed time.
+        ' Judge per coordinate whether the calibration was clean: a rate
         ' above MaxDriftPerSecond or a sample above CalibrationMaxSample means the
         ' presenter was moved during calibration; that coordinate keeps its old bias.
         Dim vx As Double = _calSumX / _calTime
@@ -638,7 +638,7 @@ Public NotInheritable Class SpotlightController
 
     Private Sub SetStartPosition()
         Dim [resume] As Boolean = False
-        ' #w31/#w40 resume window: if the presenter pressed again within
+        ' Resume window: if the presenter pressed again within
         '  ResumeWindowMs we continue where we left off.
         If _hasResumePos AndAlso ResumeWindowMs > 0 Then
             Dim since As Double = (DateTime.UtcNow - _lastRelease).TotalMilliseconds
@@ -679,7 +679,7 @@ Public NotInheritable Class SpotlightController
                 Return
             End If
 
-            ' #w24 ask for the index of feature 0x1B04 (reprogrammable controls);
+            ' Ask for the index of feature 0x1B04 (reprogrammable controls);
             '  the answer arrives through FeatureIndexResolved.
             _hook.PendingFeature = &H1B04
             _hidpp.InitReceiver()
@@ -718,7 +718,7 @@ Public NotInheritable Class SpotlightController
                     "click would reach the presentation.")
                 Return
             End If
-            ' #w5 divert BEFORE enabling the highlight: without the diversion
+            ' Divert BEFORE enabling the highlight: without the diversion
             ' the mouse moves and the click goes to the presentation.
             _hidpp.DivertControl(CByte(featureIndex), _hook.PointerControlId, &H33, False)
             _reprogFeatureIndex = featureIndex
@@ -923,7 +923,7 @@ Public NotInheritable Class SpotlightController
     End Function
 
     Public Sub CalibrateDrift(Optional durationMs As Integer = 0)
-        ' #154 must not block the UI - only resets the drift estimate.
+        ' Must not block the UI - only resets the drift estimate.
         ResetDrift()
     End Sub
 
