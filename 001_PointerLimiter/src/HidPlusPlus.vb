@@ -127,44 +127,44 @@ Public NotInheritable Class HidPlusPlus
 
     ''' <summary>Sends the receiver its initialization sequence: one 0x81 message followed by three 0x80 messages.</summary>
     Public Sub InitReceiver()
-        Send(New Byte() {&H10, CByte(DEVICE_RECEIVER), &H81, 0, 0, 0, 0})
-        Send(New Byte() {&H10, CByte(DEVICE_RECEIVER), &H80, 0, 0, 1, 0})
-        Send(New Byte() {&H10, CByte(DEVICE_RECEIVER), &H80, 2, 2, 0, 0})
-        Send(New Byte() {&H10, CByte(DEVICE_RECEIVER), &H80, 0, 0, 9, 0})
+        Send(New Byte() {&H10, DEVICE_RECEIVER, &H81, 0, 0, 0, 0})
+        Send(New Byte() {&H10, DEVICE_RECEIVER, &H80, 0, 0, 1, 0})
+        Send(New Byte() {&H10, DEVICE_RECEIVER, &H80, 2, 2, 0, 0})
+        Send(New Byte() {&H10, DEVICE_RECEIVER, &H80, 0, 0, 9, 0})
     End Sub
 
     ' Asks the root feature (index 0, function 1) of the device; used as a keep-alive ping.
     Public Sub Ping(Optional quiet As Boolean = False)
-        Send(New Byte() {&H10, CByte(DEVICE_SPOTLIGHT), &H0, CByte(&H10 Or SOFTWARE_ID), 0, 0, &H5D}, quiet)
+        Send(New Byte() {&H10, DEVICE_SPOTLIGHT, &H0, CByte(&H10 Or SOFTWARE_ID), 0, 0, &H5D}, quiet)
     End Sub
 
     ''' <summary>Asks the root feature (index 0, function 0) for the index of a feature code.</summary>
     Public Sub GetFeatureIndex(featureCode As UShort, Optional quiet As Boolean = False)
-        Send(New Byte() {&H10, CByte(DEVICE_SPOTLIGHT), 0,
+        Send(New Byte() {&H10, DEVICE_SPOTLIGHT, 0,
             SOFTWARE_ID, CByte(featureCode >> 8 And &HFF), CByte(featureCode And &HFF), 0}, quiet)
     End Sub
 
     ''' <summary>Asks the feature-set feature (function 1) for the feature at the given index.</summary>
     Public Sub GetFeatureAt(featureSetIndex As Byte, index As Byte)
-        Send(New Byte() {&H10, CByte(DEVICE_SPOTLIGHT), featureSetIndex,
+        Send(New Byte() {&H10, DEVICE_SPOTLIGHT, featureSetIndex,
             CByte(&H10 Or SOFTWARE_ID), index, 0, 0})
     End Sub
 
     ''' <summary>Asks the feature-set feature (function 0) for the number of features.</summary>
     Public Sub GetFeatureCount(featureSetIndex As Byte)
-        Send(New Byte() {&H10, CByte(DEVICE_SPOTLIGHT), featureSetIndex,
+        Send(New Byte() {&H10, DEVICE_SPOTLIGHT, featureSetIndex,
             SOFTWARE_ID, 0, 0, 0})
     End Sub
 
     ''' <summary>Asks the given feature (function 0) for the number of controls.</summary>
     Public Sub GetControlCount(featureIndex As Byte)
-        Send(New Byte() {&H10, CByte(DEVICE_SPOTLIGHT), featureIndex,
+        Send(New Byte() {&H10, DEVICE_SPOTLIGHT, featureIndex,
             SOFTWARE_ID, 0, 0, 0})
     End Sub
 
     ''' <summary>Asks the given feature (function 1) for the control at the given index.</summary>
     Public Sub GetControlInfo(featureIndex As Byte, index As Byte)
-        Send(New Byte() {&H10, CByte(DEVICE_SPOTLIGHT), featureIndex,
+        Send(New Byte() {&H10, DEVICE_SPOTLIGHT, featureIndex,
             CByte(&H10 Or SOFTWARE_ID), index, 0, 0})
     End Sub
 
@@ -180,7 +180,7 @@ Public NotInheritable Class HidPlusPlus
     ''' <summary>Vibrates the device through the given feature (function 1); the length is capped at 10.</summary>
     Public Sub Vibrate(featureIndex As Byte, length As Byte, intensity As Byte)
         Dim clamped As Byte = If(length > 10, CByte(10), length)
-        Send(New Byte() {&H10, CByte(DEVICE_SPOTLIGHT), featureIndex,
+        Send(New Byte() {&H10, DEVICE_SPOTLIGHT, featureIndex,
             CByte(&H10 Or SOFTWARE_ID), clamped, 232, intensity})
     End Sub
 

@@ -25,7 +25,7 @@ Public NotInheritable Class HttpTrigger
 
     Public Sub Start(port As Integer)
         [Stop]()
-        If port <= 0 OrElse port > 65535 Then
+        If port <= 0 OrElse port > IPEndPoint.MaxPort Then
             RaiseEvent Diagnostic("HTTP: port " & port.ToString() & " is out of range, not listening.") : Return
         End If
         Try
@@ -155,12 +155,12 @@ Public NotInheritable Class HttpTrigger
     End Function
 
     Private Shared Sub Respond(stream As NetworkStream, code As Integer, text As String, Optional withBody As Boolean = True)
-        Dim body = Encoding.UTF8.GetBytes(text & Chr(10))
+        Dim body = Encoding.UTF8.GetBytes(text & vbLf)
         Dim sb As New StringBuilder()
-        sb.Append("HTTP/1.1 ").Append(code.ToString(CultureInfo.InvariantCulture)).Append(" ").Append(text).Append(Chr(13) & Chr(10))
-        sb.Append("Content-Type: text/plain; charset=utf-8").Append(Chr(13) & Chr(10))
-        sb.Append("Content-Length: ").Append(body.Length.ToString(CultureInfo.InvariantCulture)).Append(Chr(13) & Chr(10))
-        sb.Append("Connection: close").Append(Chr(13) & Chr(10)).Append(Chr(13) & Chr(10))
+        sb.Append("HTTP/1.1 ").Append(code.ToString(CultureInfo.InvariantCulture)).Append(" ").Append(text).Append(vbCrLf)
+        sb.Append("Content-Type: text/plain; charset=utf-8").Append(vbCrLf)
+        sb.Append("Content-Length: ").Append(body.Length.ToString(CultureInfo.InvariantCulture)).Append(vbCrLf)
+        sb.Append("Connection: close").Append(vbCrLf).Append(vbCrLf)
         Dim heading = Encoding.ASCII.GetBytes(sb.ToString())
         stream.Write(heading, 0, heading.Length)
         If withBody Then stream.Write(body, 0, body.Length)

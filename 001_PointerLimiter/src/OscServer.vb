@@ -24,7 +24,7 @@ Public NotInheritable Class OscServer
 
     Public Sub Start(port As Integer)
         [Stop]()
-        If port <= 0 OrElse port > 65535 Then
+        If port <= 0 OrElse port > IPEndPoint.MaxPort Then
             RaiseEvent Diagnostic("OSC: port " & port.ToString() & " is out of range, not listening.") : Return
         End If
         Try

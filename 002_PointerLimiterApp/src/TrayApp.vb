@@ -406,7 +406,7 @@ Friend NotInheritable Class TrayApp
 
     Private Sub HandlePipeMessage(msg As PipeMessage)
         Select Case msg.Verb
-            Case "VIBRATE"
+            Case PipeProtocol.Vibrate
                 DispatchVibrate(msg)
         End Select
     End Sub
@@ -418,10 +418,10 @@ Friend NotInheritable Class TrayApp
     Private Sub DispatchVibrate(msg As PipeMessage)
         ' Clamping keeps the CByte conversions below in range. For example, length 25 becomes
         ' 10 and power -3 becomes 0.
-        Dim length As Integer = Math.Max(0, Math.Min(10, msg.GetInt("length", 5)))
-        Dim power As Integer = Math.Max(0, Math.Min(255, msg.GetInt("power", 255)))
-        Dim deviceName As String = msg("device").Trim()
-        Dim sourceTag As String = msg("source")
+        Dim length As Integer = Math.Max(0, Math.Min(10, msg.GetInt(PipeProtocol.KeyLength, 5)))
+        Dim power As Integer = Math.Max(0, Math.Min(255, msg.GetInt(PipeProtocol.KeyPower, 255)))
+        Dim deviceName As String = msg(PipeProtocol.KeyDevice).Trim()
+        Dim sourceTag As String = msg(PipeProtocol.KeySource)
         ' A request without a source tag is reported as coming from the pipe.
         If sourceTag.Length = 0 Then sourceTag = "pipe"
 
@@ -508,11 +508,11 @@ Friend NotInheritable Class TrayApp
         Dim power As Integer = Math.Max(0, Math.Min(255, msg.IntAt(1, 255)))
         Log("OSC from " & msg.From & ": " & msg.ToString())
 
-        Dim pm As New PipeMessage("VIBRATE")
+        Dim pm As New PipeMessage(PipeProtocol.Vibrate)
         ' Invariant culture keeps the numbers parseable regardless of the UI culture.
-        pm("length") = length.ToString(Globalization.CultureInfo.InvariantCulture)
-        pm("power") = power.ToString(Globalization.CultureInfo.InvariantCulture)
-        pm("source") = "OSC " & msg.From
+        pm(PipeProtocol.KeyLength) = length.ToString(Globalization.CultureInfo.InvariantCulture)
+        pm(PipeProtocol.KeyPower) = power.ToString(Globalization.CultureInfo.InvariantCulture)
+        pm(PipeProtocol.KeySource) = "OSC " & msg.From
         _pipe.Inject(pm)
     End Sub
 
@@ -547,10 +547,10 @@ Friend NotInheritable Class TrayApp
 
         Dim length As Integer = Math.Max(0, Math.Min(10, req.IntOf("length", 5)))
         Dim power As Integer = Math.Max(0, Math.Min(255, req.IntOf("power", 255)))
-        Dim pm As New PipeMessage("VIBRATE")
-        pm("length") = length.ToString(Globalization.CultureInfo.InvariantCulture)
-        pm("power") = power.ToString(Globalization.CultureInfo.InvariantCulture)
-        pm("source") = "HTTP " & req.From
+        Dim pm As New PipeMessage(PipeProtocol.Vibrate)
+        pm(PipeProtocol.KeyLength) = length.ToString(Globalization.CultureInfo.InvariantCulture)
+        pm(PipeProtocol.KeyPower) = power.ToString(Globalization.CultureInfo.InvariantCulture)
+        pm(PipeProtocol.KeySource) = "HTTP " & req.From
         _pipe.Inject(pm)
         ' Handled is set only after the message has been injected.
         req.Handled = True
