@@ -324,9 +324,8 @@ Public NotInheritable Class SpotlightController
                 _overlay.ShowOn(_bounds, PointerPosition)
 
                 ' the overlay must cover exactly the target area.
-                Dim actual As Rectangle = _overlay.Bounds
                 ' Compares position and size exactly.
-                If Not actual.Equals(_bounds) Then
+                If Not _overlay.Bounds.Equals(_bounds) Then
                     RaiseEvent Diagnostic(String.Format(
                         "WARNING: overlay is {0} but the target area is {1}", _overlay.Bounds, _bounds))
                 End If
@@ -504,11 +503,11 @@ Public NotInheritable Class SpotlightController
         End If
 
         If ShowOverlay AndAlso _overlay IsNot Nothing AndAlso _overlay.Visible Then
-            Dim ntx As Double = _clock.Elapsed.TotalMilliseconds
+            Dim nowMs As Double = _clock.Elapsed.TotalMilliseconds
             ' Overlay moves are limited to one per 15 ms, about 66 per second. The position itself
             ' is still updated on every report.
-            If ntx - _lastOverlayDraw >= OverlayMinIntervalMs Then
-                _lastOverlayDraw = ntx
+            If nowMs - _lastOverlayDraw >= OverlayMinIntervalMs Then
+                _lastOverlayDraw = nowMs
                 _overlay.MoveTo(PointerPosition)
             End If
         End If
@@ -543,11 +542,11 @@ Public NotInheritable Class SpotlightController
         ' Too little spread to trust an angle. Without decay, 500 is about 20 deltas of 5 px on
         ' one axis.
         If tr < 500 Then Return False
-        Dim parallel As Double = Math.Sqrt((_sxx - _syy) * (_sxx - _syy) + 4.0 * _sxy * _sxy)
+        Dim lambdaDiff As Double = Math.Sqrt((_sxx - _syy) * (_sxx - _syy) + 4.0 * _sxy * _sxy)
         ' The square root equals lambda1 - lambda2 and tr equals lambda1 + lambda2. Motion purely
         ' along x gives a ratio of 1; an even spread in all directions gives 0, and no angle is
         ' taken.
-        If parallel / tr < TiltMinAnisotropy Then Return False
+        If lambdaDiff / tr < TiltMinAnisotropy Then Return False
         ' Gives the major-axis angle of the covariance. Atan2 returns values in (-pi, pi], so half
         ' of it lies in (-pi/2, pi/2].
         Dim angle As Double = 0.5 * Math.Atan2(2.0 * _sxy, _sxx - _syy)

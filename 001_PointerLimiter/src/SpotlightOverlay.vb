@@ -321,10 +321,10 @@ Public NotInheritable Class SpotlightOverlay
         Dim cx = tile / 2.0, edge = diameter / 2.0
         Dim peak = (_highlightColor.A / 255.0) * (_highlightOpacity / 100.0)
 
-        For py = 0 To tile - 1
-            For qx = 0 To tile - 1
+        For y = 0 To tile - 1
+            For x = 0 To tile - 1
                 ' Sampling at pixel centres keeps the circle symmetric.
-                Dim fx = (qx + 0.5) - cx, fy = (py + 0.5) - cx
+                Dim fx = (x + 0.5) - cx, fy = (y + 0.5) - cx
                 Dim d = Math.Sqrt(fx * fx + fy * fy)
                 Dim cov As Double
                 ' With no feather the edge gets about one pixel of anti-aliasing (coverage 0.5 at
@@ -333,7 +333,7 @@ Public NotInheritable Class SpotlightOverlay
                 If feather <= 0 Then cov = Saturate(d - edge + 0.5) Else cov = Saturate((d - edge) / feather)
                 Dim a = peak * cov
                 If a <= 0 Then Continue For
-                Dim o = (py * tile + qx) * 4
+                Dim o = (y * tile + x) * 4
                 px(o) = ToByte(_highlightColor.B * a)
                 px(o + 1) = ToByte(_highlightColor.G * a)
                 px(o + 2) = ToByte(_highlightColor.R * a)

@@ -376,7 +376,7 @@ Partial Friend NotInheritable Class PreferencesForm
     Private Shared Function Opaque(c As Color) As Color
         ' Alpha is forced to 255, so a swatch never carries transparency. Opacity is held only
         ' in the separate percentage fields.
-        Return Color.FromArgb(255, CInt(c.R), CInt(c.G), CInt(c.B))
+        Return Color.FromArgb(255, c.R, c.G, c.B)
     End Function
 
     ' ===== Preview rendering =====
@@ -468,8 +468,8 @@ Partial Friend NotInheritable Class PreferencesForm
             For i = 1 To softness
                 ' Ring alpha fades from near dimA at the edge of the window towards zero
                 ' inwards. For example, dimA 200 and softness 3 give rings at 150, 100 and 50.
-                Dim inner = CInt(dimA * (softness - i + 1) / (softness + 1))
-                Using pen As New Pen(Color.FromArgb(Math.Max(0, inner),
+                Dim ringAlpha = CInt(dimA * (softness - i + 1) / (softness + 1))
+                Using pen As New Pen(Color.FromArgb(Math.Max(0, ringAlpha),
                                                     _highlightColor.BackColor), 2F)
                     Dim ir = Rectangle.Inflate(rect, -i, -i)
                     ' Rings are skipped once inset to 2 px or less.

@@ -98,15 +98,15 @@ Friend NotInheritable Class TrayIcons
     ''' <summary>Returns a copy of the bitmap with every pixel's alpha multiplied by factor.</summary>
     Private Shared Function Fade(source As Bitmap, factor As Single) As Bitmap
         Dim result As New Bitmap(source.Width, source.Height, Imaging.PixelFormat.Format32bppArgb)
-        Using contextG As Graphics = Graphics.FromImage(result)
-            contextG.Clear(Color.Transparent)
+        Using g As Graphics = Graphics.FromImage(result)
+            g.Clear(Color.Transparent)
             Dim fadeMatrix As New Imaging.ColorMatrix()
             ' Only the alpha diagonal changes; RGB stays at identity. For example, alpha 200
             ' becomes 90.
             fadeMatrix.Matrix33 = factor ' scale alpha channel
             Using attributes As New Imaging.ImageAttributes()
                 attributes.SetColorMatrix(fadeMatrix)
-                contextG.DrawImage(source,
+                g.DrawImage(source,
                                New Rectangle(0, 0, result.Width, result.Height),
                                0, 0, source.Width, source.Height,
                                GraphicsUnit.Pixel, attributes)
