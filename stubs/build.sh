@@ -4,7 +4,7 @@
 set -e
 top=$(cd "$(dirname "$0")/.." && pwd)
 gcc -shared -fPIC -O2 -o "$top/stubs/win32/libwin32stub.so" "$top/stubs/win32/win32stub.c" -lX11 -lXinerama -lpthread
-dotnet build "$top/${1:-002_PointerLimiterApp/src/PointerLimiterApp.vbproj}" -nologo -v:q
+dotnet build "$top/${1:-src/PointerLimiter.App/PointerLimiterApp.vbproj}" -nologo -v:q
 find "$top" -path '*/bin/*' -name PointerLimiter.dll | while read -r dll; do
     {
         echo '<configuration>'

@@ -16,4 +16,4 @@ if [ -z "$DISPLAY" ]; then
     echo "PridaTor runs on DISPLAY=$DISPLAY" >&2
 fi
 
-PATH="$top/stubs/bin:$PATH" mono "$top/002_PointerLimiterApp/src/bin/Debug/net48/PointerLimiterApp.exe"
+PATH="$top/stubs/bin:$PATH" mono "$top/src/PointerLimiter.App/bin/Debug/net48/PointerLimiterApp.exe"

@@ -77,7 +77,7 @@ Friend Module TestSupport
     ''' <summary>The folder that holds both parts, found upwards from the test assembly.</summary>
     Public Function RepositoryRoot() As String
         Dim dir = New DirectoryInfo(Path.GetDirectoryName(GetType(TestSupport).Assembly.Location))
-        While Not Directory.Exists(Path.Combine(dir.FullName, "002_PointerLimiterApp"))
+        While Not Directory.Exists(Path.Combine(dir.FullName, "src"))
             dir = dir.Parent
         End While
         Return dir.FullName
