@@ -107,9 +107,9 @@ Friend NotInheritable Class TrayIcons
             Using attributes As New Imaging.ImageAttributes()
                 attributes.SetColorMatrix(fadeMatrix)
                 g.DrawImage(source,
-                               New Rectangle(0, 0, result.Width, result.Height),
-                               0, 0, source.Width, source.Height,
-                               GraphicsUnit.Pixel, attributes)
+                            New Rectangle(0, 0, result.Width, result.Height),
+                            0, 0, source.Width, source.Height,
+                            GraphicsUnit.Pixel, attributes)
             End Using
         End Using
         source.Dispose()
